@@ -1,0 +1,12 @@
+namespace SlidePuzzle
+{
+    /// <summary>
+    /// Languages offered for UI text.
+    /// </summary>
+    public enum LanguageEnum
+    {
+        En,
+        Ja
+    }
+
+}
