@@ -429,7 +429,7 @@ public class MainViewModel : ViewModelBase
         try
         {
             Services.GameBuildService.Build(ProjectFolder, runtimeFolder);
-            var outputFolder = Path.Combine(ProjectFolder, "Game");
+            var outputFolder = Path.Combine(ProjectFolder, "Windows");
             MessageBox.Show($"ゲームビルドが完了しました。\n出力先: {outputFolder}",
                 "ビルド完了", MessageBoxButton.OK, MessageBoxImage.Information);
         }

@@ -1,0 +1,7 @@
+using System.Windows;
+
+namespace PuzzleEditor;
+
+public partial class App : Application
+{
+}
