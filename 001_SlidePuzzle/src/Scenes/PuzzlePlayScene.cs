@@ -230,6 +230,7 @@ public class PuzzlePlayScene : IScene
         if (_animating) return;
         // Only a tile orthogonally adjacent to the gap can move, which rejects diagonal moves, the
         // gap itself and positions off the board.
+        if (row < 0 || row >= _rows || col < 0 || col >= _cols) return;
         if (Math.Abs(row - _emptyRow) + Math.Abs(col - _emptyCol) != 1) return;
         _animTileVal = _board[row, col];
         _animFrom = new Vector2(_boardLeft + col * _drawTileW, _boardTop + row * _drawTileH);
