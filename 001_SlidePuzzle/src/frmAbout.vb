@@ -1,6 +1,13 @@
 Namespace SlidePuzzle
 Public Class frmAbout
 
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+    End Sub
+
     Private Sub cmdOk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOk.Click
         Me.Close()
     End Sub

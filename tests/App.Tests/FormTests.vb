@@ -1,0 +1,149 @@
+Imports System.Reflection
+Imports SlidePuzzle
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Namespace Tests
+
+''' <summary>
+''' The puzzle form as Sub Main creates it, driven through its menu and its picture box's mouse
+''' events. Modal dialogs are answered by a timer that runs inside their message loop.
+''' </summary>
+Public Class FormTests
+    Implements IDisposable
+
+    Private ReadOnly Form As New frmSlidePuzzle
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Form.Dispose()
+    End Sub
+
+    Private Function Field(Of T)(ByVal name As String) As T
+        Return CType(GetType(frmSlidePuzzle).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), T)
+    End Function
+
+    Private Function Positions() As Integer()
+        Dim dimension As Integer = Field(Of Integer)("BoardDim")
+        Return Field(Of Tile())("Tiles").Take(dimension * dimension).Select(Function(t) t.Position).ToArray()
+    End Function
+
+    Private Sub SetPositions(ByVal positions As Integer())
+        Dim tiles As Tile() = Field(Of Tile())("Tiles")
+        For i As Integer = 0 To positions.Length - 1
+            tiles(i).Position = positions(i)
+        Next
+    End Sub
+
+    Private Sub ClickCell(ByVal column As Integer, ByVal row As Integer)
+        Dim x As Integer = column * Field(Of Integer)("TileWidth") + 2
+        Dim y As Integer = row * Field(Of Integer)("TileHeight") + 2
+        Dim onMouseDown As MethodInfo = GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance)
+        onMouseDown.Invoke(Form.Controls("PictureBoxScrambled"), New Object() {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+    End Sub
+
+    Private Function MenuItem(ByVal ParamArray path As Integer()) As MenuItem
+        Dim item As MenuItem = Form.Menu.MenuItems(path(0))
+        For Each index As Integer In path.Skip(1)
+            item = item.MenuItems(index)
+        Next
+        Return item
+    End Function
+
+    ''' <summary>Runs action while a timer answers the first open form of type T with answer.</summary>
+    Private Shared Sub WithDialog(Of T As Form)(ByVal answer As Action(Of T), ByVal action As Action)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                                   If dialog IsNot Nothing Then
+                                       timer.Stop()
+                                       answer(dialog)
+                                   End If
+                               End Sub
+        timer.Start()
+        action()
+        timer.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ClickInTheGapsRowOrColumnSlidesTheTilesAsOneMove()
+        ' 15 14 13 12 / 11 10 9 8 / ... with the gap (piece 15) in the top-left cell.
+        SetPositions(Enumerable.Range(0, 16).Select(Function(i) 15 - i).ToArray())
+
+        ClickCell(3, 0)
+        Assert.Equal({14, 13, 12, 15}, Positions().Take(4))
+        Assert.Equal(1, Field(Of Integer)("TotalMoves"))
+
+        ClickCell(1, 2)
+        Assert.Equal({14, 13, 12, 15}, Positions().Take(4))
+        Assert.Equal(1, Field(Of Integer)("TotalMoves"))
+
+        ClickCell(3, 2)
+        Assert.Equal({8, 4, 15}, {Positions()(3), Positions()(7), Positions()(11)})
+        Assert.Equal(2, Field(Of Integer)("TotalMoves"))
+    End Sub
+
+    <Fact>
+    Public Sub SolvingTheBoardShowsTheWinnerAndStartsANewGame()
+        ' Solved but for the last two cells: one click on the last cell wins.
+        SetPositions({0, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 15, 14})
+        Dim moves As String = Nothing
+        WithDialog(Of frmWinner)(Sub(winner)
+                                     moves = winner.Controls("lblMoves").Text
+                                     CType(winner.Controls("cmdOk"), Button).PerformClick()
+                                 End Sub,
+                                 Sub() ClickCell(3, 3))
+
+        Assert.Equal("Number of moves: 1", moves)
+        Assert.Equal(0, Field(Of Integer)("TotalMoves"))
+        Assert.Equal(Enumerable.Range(0, 16), Positions().OrderBy(Function(p) p))
+    End Sub
+
+    <Fact>
+    Public Sub WinnerShowsMovesAndMinutes()
+        Using winner As New frmWinner(150, 7)
+            Assert.Equal("Number of moves: 7", winner.Controls("lblMoves").Text)
+            Assert.Equal("Play Time: 2.50 minutes", winner.Controls("lblPlayTime").Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachNewGameSizeGivesItsBoard()
+        For size As Integer = 3 To 7
+            MenuItem(0, 0, size - 3).PerformClick()
+            Assert.Equal(size, Field(Of Integer)("BoardDim"))
+            Assert.Equal(Enumerable.Range(0, size * size), Positions().OrderBy(Function(p) p))
+            Assert.Equal(New Size(size * Field(Of Integer)("TileWidth"), size * Field(Of Integer)("TileHeight")), Form.ClientSize)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ShowOriginalAndShowScrambledSwapThePictures()
+        MenuItem(0, 1).PerformClick()
+        Assert.True(Form.Controls("PictureBoxOriginal").Visible)
+        Assert.False(Form.Controls("PictureBoxScrambled").Visible)
+        MenuItem(0, 2).PerformClick()
+        Assert.False(Form.Controls("PictureBoxOriginal").Visible)
+        Assert.True(Form.Controls("PictureBoxScrambled").Visible)
+    End Sub
+
+    <Fact>
+    Public Sub AboutOpensAndOkClosesIt()
+        Dim opened As Boolean = False
+        WithDialog(Of frmAbout)(Sub(about)
+                                    opened = True
+                                    CType(about.Controls("cmdOk"), Button).PerformClick()
+                                End Sub,
+                                Sub() MenuItem(1).PerformClick())
+
+        Assert.True(opened)
+        Assert.Empty(Application.OpenForms.OfType(Of frmAbout)())
+    End Sub
+
+    <Fact>
+    Public Sub ExitClosesTheForm()
+        MenuItem(0, 3).PerformClick()
+        Assert.True(Form.IsDisposed)
+    End Sub
+End Class
+End Namespace
