@@ -213,8 +213,9 @@ public class GameTests : IDisposable
     {
         _ctx.GlobalSettings.GalleryPassword = "abc";
         var options = new OptionsScene(_ctx, SceneEnum.Title);
+        _ctx.TextInputBuffer = "pp";   // typed before the dialog opened
         Click(options, 640, 600);
-        _ctx.TextInputBuffer = "abx";
+        _ctx.TextInputBuffer += "abx";
         Idle(options);
         Key(options, Keys.Back);
         Click(options, 560, 420);

@@ -248,9 +248,10 @@ public class OptionsScene : IScene
         // Each of these buttons returns so one click triggers at most one action.
         if (_deleteSaveBtn.Contains(mp)) { _confirmDeleteSave = true; return; }
         // The unlock button only responds when a gallery password is set, matching the condition
-        // under which Draw shows it.
+        // under which Draw shows it. Text typed before the dialog opened (such as P for pause) is
+        // dropped so that it does not become part of the password.
         if (!string.IsNullOrEmpty(_ctx.GlobalSettings.GalleryPassword) && _galleryUnlockBtn.Contains(mp))
-        { _showGalleryUnlock = true; return; }
+        { _showGalleryUnlock = true; _ctx.TextInputBuffer = ""; return; }
         // Settings are committed before leaving for the licence screen as well as on Back, so the
         // pending choices are not lost.
         if (_licenseBtn.Contains(mp)) { CommitSettings(); _nextScene = SceneEnum.License; return; }
