@@ -55,9 +55,10 @@ public class AudioManager : IDisposable
 
     public void PlayBgm(string fullPath)
     {
-        // Asking for the track already playing does nothing, so scenes can call this every time
-        // they open without restarting music.
-        if (string.IsNullOrEmpty(fullPath) || fullPath == _currentBgmPath) return;
+        // Asking for the current track does not restart it, so scenes can call this every time
+        // they open; a paused current track plays on.
+        if (string.IsNullOrEmpty(fullPath)) return;
+        if (fullPath == _currentBgmPath) { ResumeBgm(); return; }
         if (!File.Exists(fullPath)) return;
         // Stop first so the previous temp file is deleted before a new one may be written.
         StopBgm();

@@ -1,5 +1,6 @@
 using Microsoft.Xna.Framework.Audio;
 using Microsoft.Xna.Framework.Input;
+using Microsoft.Xna.Framework.Media;
 using SlidePuzzle.Scenes;
 using SlidePuzzleMaker.Core.Encryption;
 using SlidePuzzleMaker.Core.Models;
@@ -25,7 +26,11 @@ public class GameTests : IDisposable
         _ctx.Stages.Add(TestData.Stage("s1"));
     }
 
-    public void Dispose() => _dir.Dispose();
+    public void Dispose()
+    {
+        _ctx.Audio.Dispose();
+        _dir.Dispose();
+    }
 
     private UserPreferences SavedPreferences() => UserPreferencesSerializer.Deserialize(File.ReadAllText(_ctx.PrefsPath));
 
@@ -134,6 +139,22 @@ public class GameTests : IDisposable
         Assert.Equal(SceneEnum.Options, play.NextScene);
         play.ClearNextScene();
         Assert.Null(play.NextScene);
+    }
+
+    [Fact]
+    public void Play_StageMusicPausedAndLeftPlaysAgainWhenTheStageRestarts()
+    {
+        _ctx.Stages[0].BgmPath = "theme.ogg";
+        _dir.Write("Content/theme.ogg", File.ReadAllBytes(Path.Combine(AppContext.BaseDirectory, "Data", "silence.ogg")));
+        var play = new PuzzlePlayScene(_ctx, null!);
+        Key(play, Keys.P);
+        Assert.Equal(MediaState.Paused, MediaPlayer.State);
+        Click(play, 1130, 650);
+        Assert.Equal(SceneEnum.StageSelect, play.NextScene);
+
+        new StageSelectScene(_ctx, null!);
+        new PuzzlePlayScene(_ctx, null!);
+        Assert.Equal(MediaState.Playing, MediaPlayer.State);
     }
 
     [Fact]
