@@ -57,19 +57,23 @@ Public Class frmSlidePuzzle
 
         For Each aryFiInfo In aryFi
             If rndImage = i Then
-                MyImage = CType(Bitmap.FromFile(aryFiInfo.ToString), Bitmap)
+                MyImage = CType(Bitmap.FromFile(aryFiInfo.FullName), Bitmap)
                 Exit For
             End If
             i = i + 1
         Next
+        ' With no picture beside the exe, a blank one still gives a board of numbered tiles.
+        If MyImage Is Nothing Then MyImage = New Bitmap(600, 480)
         '-------------------------------------
 
         ' If image is greater than certain size, we'll shrink it down.
         If MyImage.Height > 480 Or MyImage.Width > 600 Then
-            ' The scale comes from the width alone. For example, 800 x 600 gives Z = 0.75 and 600
-            ' x 450.
-            Z = 600.0 / MyImage.Size.Width
-            MyImage = New Bitmap(MyImage, New Size(CInt(MyImage.Size.Width * Z), CInt(MyImage.Size.Height * Z)))
+            ' The scale that fits both sides. For example, 800 x 600 gives Z = 0.75 and 600 x 450,
+            ' and 400 x 800 gives Z = 0.6 and 240 x 480.
+            Z = Math.Min(600.0 / MyImage.Size.Width, 480.0 / MyImage.Size.Height)
+            Dim Loaded As Bitmap = MyImage
+            MyImage = New Bitmap(Loaded, New Size(CInt(MyImage.Size.Width * Z), CInt(MyImage.Size.Height * Z)))
+            Loaded.Dispose()
         End If
         '----------------------------------------------------
 
@@ -81,6 +85,7 @@ Public Class frmSlidePuzzle
         PictureBoxScrambled.Visible = True
         PictureBoxOriginal.Left = 0
         PictureBoxOriginal.Top = 0
+        If PictureBoxOriginal.Image IsNot Nothing Then PictureBoxOriginal.Image.Dispose()
         PictureBoxOriginal.Image = MyImage
         PictureBoxOriginal.Height = TileHeight * BoardDim
         PictureBoxOriginal.Width = TileWidth * BoardDim
@@ -107,9 +112,35 @@ Public Class frmSlidePuzzle
             Do
                 Loc = rnd.Next(0, (BoardDim * BoardDim))
             Loop While LocUsed(Loc)
+            If Tiles(i) IsNot Nothing Then Tiles(i).Image.Dispose()
             Tiles(i) = New Tile(i, Loc, MyImage, TileWidth, TileHeight, BoardDim)
             LocUsed(Loc) = True
         Next
+
+        ' Only half of all arrangements can be solved by sliding: those where the number of piece
+        ' pairs out of order, the gap counted as the last piece, and the gap's row and column
+        ' distance from the last cell are both even or both odd. Swapping two pieces that aren't
+        ' the gap turns the other half into that half.
+        Dim Parity, GapCell, j As Integer
+        For i = 0 To (BoardDim * BoardDim) - 1
+            For j = i + 1 To (BoardDim * BoardDim) - 1
+                If Tiles(i).Position > Tiles(j).Position Then Parity += 1
+            Next
+            If Tiles(i).Position = (BoardDim * BoardDim) - 1 Then
+                GapCell = i
+                Parity += (BoardDim - 1 - Tiles(i).X) + (BoardDim - 1 - Tiles(i).Y)
+            End If
+        Next
+        If Parity Mod 2 = 1 Then
+            ' Cells 0 and 1, or 2 and 3 when the gap is in one of the first two.
+            j = If(GapCell < 2, 2, 0)
+            Dim SwapPosition As Integer = Tiles(j).Position
+            Dim SwapImage As Bitmap = Tiles(j).Image
+            Tiles(j).Position = Tiles(j + 1).Position
+            Tiles(j).Image = Tiles(j + 1).Image
+            Tiles(j + 1).Position = SwapPosition
+            Tiles(j + 1).Image = SwapImage
+        End If
         PictureBoxScrambled.Invalidate()
 
     End Sub

@@ -107,14 +107,51 @@ Public Class FormTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Sliding keeps the parity of the pieces out of order plus the gap's distance from the last
+    ''' cell, which is even on the solved board.
+    ''' </summary>
+    Private Function Solvable() As Boolean
+        Dim p As Integer() = Positions()
+        Dim size As Integer = Field(Of Integer)("BoardDim")
+        Dim gap As Integer = Array.IndexOf(p, p.Length - 1)
+        Dim outOfOrder As Integer = Enumerable.Range(0, p.Length).Sum(Function(i) p.Skip(i + 1).Count(Function(q) q < p(i)))
+        Return (outOfOrder + (size - 1 - gap Mod size) + (size - 1 - gap \ size)) Mod 2 = 0
+    End Function
+
     <Fact>
     Public Sub EachNewGameSizeGivesItsBoard()
-        For size As Integer = 3 To 7
-            MenuItem(0, 0, size - 3).PerformClick()
-            Assert.Equal(size, Field(Of Integer)("BoardDim"))
-            Assert.Equal(Enumerable.Range(0, size * size), Positions().OrderBy(Function(p) p))
-            Assert.Equal(New Size(size * Field(Of Integer)("TileWidth"), size * Field(Of Integer)("TileHeight")), Form.ClientSize)
+        For round As Integer = 1 To 4
+            For size As Integer = 3 To 7
+                MenuItem(0, 0, size - 3).PerformClick()
+                Assert.Equal(size, Field(Of Integer)("BoardDim"))
+                Assert.Equal(Enumerable.Range(0, size * size), Positions().OrderBy(Function(p) p))
+                Assert.True(Solvable())
+                Assert.Equal(New Size(size * Field(Of Integer)("TileWidth"), size * Field(Of Integer)("TileHeight")), Form.ClientSize)
+            Next
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ATallPictureIsShrunkAndNoPictureStillGivesABoard()
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim tall As String = IO.Path.Combine(folder, "tall.jpg")
+        IO.File.Move(IO.Path.Combine(folder, "puzzle.jpg"), IO.Path.Combine(folder, "puzzle.jpg.away"))
+        Try
+            Using picture As New Bitmap(400, 800)
+                picture.Save(tall, Imaging.ImageFormat.Jpeg)
+            End Using
+            MenuItem(0, 0, 1).PerformClick()
+            Assert.Equal(New Size(240, 480), Form.ClientSize)
+
+            IO.File.Delete(tall)
+            Using started As New frmSlidePuzzle
+                Assert.Equal(New Size(600, 480), started.ClientSize)
+            End Using
+        Finally
+            IO.File.Delete(tall)
+            IO.File.Move(IO.Path.Combine(folder, "puzzle.jpg.away"), IO.Path.Combine(folder, "puzzle.jpg"))
+        End Try
     End Sub
 
     <Fact>
