@@ -144,6 +144,7 @@ public class Game1 : Game
         if (_currentScene.NextScene is not null)
         {
             var target = _currentScene.NextScene.Value;
+            var left = _currentScene;
 
             // Opening options from play keeps the live puzzle, and returning to play resumes it
             // instead of starting a new one.
@@ -163,9 +164,12 @@ public class Game1 : Game
             else
             {
                 // Any other transition discards the cached puzzle so a later play starts fresh.
+                _cachedPuzzlePlay?.Dispose();
                 _cachedPuzzlePlay = null;
                 _currentScene = CreateScene(target);
             }
+            // A scene left for good releases its textures; the cached puzzle keeps its own.
+            if (left != _cachedPuzzlePlay) (left as IDisposable)?.Dispose();
         }
 
         // The raw state is stored; it is scaled again next frame with the viewport current at that

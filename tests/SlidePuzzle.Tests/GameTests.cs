@@ -172,6 +172,12 @@ public class GameTests : IDisposable
         Key(limited, Keys.Right);
         Assert.Equal(SceneEnum.StageSelect, limited.NextScene);
         Assert.False(_ctx.IsStageCleared("s1"));
+
+        _ctx.Stages[0] = TestData.Stage("s1", maxMoves: 2);
+        var solvedOnTheLastMove = Play();
+        Key(solvedOnTheLastMove, Keys.Right);
+        ClickCell(solvedOnTheLastMove, 2, 2);
+        Assert.Equal(SceneEnum.Clear, solvedOnTheLastMove.NextScene);
     }
 
     [Fact]

@@ -9,7 +9,7 @@ using SlidePuzzleMaker.Core.Models;
 namespace SlidePuzzle.Scenes;
 
 /// <summary>ステージクリア画面</summary>
-public class ClearScene : IScene
+public class ClearScene : IScene, IDisposable
 {
     private readonly GameContext _ctx;
     private readonly GraphicsDevice _gd;
@@ -23,6 +23,8 @@ public class ClearScene : IScene
     private readonly Rectangle _selectBtn;
 
     public SceneEnum? NextScene => _nextScene;
+
+    public void Dispose() => _rewardTexture?.Dispose();
 
     public ClearScene(GameContext ctx, GraphicsDevice gd)
     {

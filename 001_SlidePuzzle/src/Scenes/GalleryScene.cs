@@ -12,7 +12,7 @@ using SlidePuzzleMaker.Core.Models;
 namespace SlidePuzzle.Scenes;
 
 /// <summary>報酬ギャラリー画面（グリッド表示 + 拡大表示）</summary>
-public class GalleryScene : IScene
+public class GalleryScene : IScene, IDisposable
 {
     private readonly GameContext _ctx;
     private readonly GraphicsDevice _gd;
@@ -59,6 +59,12 @@ public class GalleryScene : IScene
     private readonly Rectangle _nextBtn        = new(VW - 80, VH / 2 - 30, 60, 60);
 
     public SceneEnum? NextScene => _nextScene;
+
+    public void Dispose()
+    {
+        foreach (var thumb in _thumbs) thumb?.Dispose();
+        _detailTexture?.Dispose();
+    }
 
     public GalleryScene(GameContext ctx, GraphicsDevice gd)
     {

@@ -10,7 +10,7 @@ namespace SlidePuzzle.Scenes;
 /// Scene where the chosen stage is played. The board holds tile ids 0..rows*cols-1 in row-major
 /// order, and the highest id is the empty cell.
 /// </summary>
-public class PuzzlePlayScene : IScene
+public class PuzzlePlayScene : IScene, IDisposable
 {
     private readonly GameContext _ctx;
     private readonly GraphicsDevice _gd;
@@ -27,6 +27,8 @@ public class PuzzlePlayScene : IScene
     // パズル画像テクスチャ
     private Texture2D _puzzleTexture;
     private int _srcTileW, _srcTileH;
+
+    public void Dispose() => _puzzleTexture?.Dispose();
 
     // 右パネル専用X座標
     private const int PanelX = 980;
@@ -192,8 +194,8 @@ public class PuzzlePlayScene : IScene
     /// <summary>
     /// Random legal slides only ever produce positions that can be reached from the solved board,
     /// so the puzzle is always solvable. Moves that would leave the board are skipped and still
-    /// count toward the 1000 tries. The shuffle can end on an already-solved board, and that board
-    /// is cleared on the first unpaused Update.
+    /// count toward the 1000 tries. A shuffle that ends on the solved board is run again, so play
+    /// never starts solved; a board of one cell or none is always solved and is left as it is.
     /// </summary>
     private void Shuffle()
     {
@@ -209,6 +211,7 @@ public class PuzzlePlayScene : IScene
             (_board[_emptyRow, _emptyCol], _board[nr, nc]) = (_board[nr, nc], _board[_emptyRow, _emptyCol]);
             _emptyRow = nr; _emptyCol = nc;
         }
+        if (_emptyVal > 0 && IsSolved()) Shuffle();
     }
 
     private bool IsSolved()
@@ -290,9 +293,8 @@ public class PuzzlePlayScene : IScene
                 TryMove(row, col);
         }
 
-        // The move limit is checked before the solved test, so a solve made on exactly the last
-        // allowed move still counts as a failure.
-        if (_maxMoves > 0 && _moves >= _maxMoves) { _nextScene = SceneEnum.StageSelect; return; }
+        // Reaching the move limit fails the stage unless that last allowed move solved the board.
+        if (_maxMoves > 0 && _moves >= _maxMoves && !IsSolved()) { _nextScene = SceneEnum.StageSelect; return; }
         if (!IsSolved()) return;
 
         _solved = true;

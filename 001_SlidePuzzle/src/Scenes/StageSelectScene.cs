@@ -10,7 +10,7 @@ namespace SlidePuzzle.Scenes;
 /// <summary>
 /// ステージ選択シーン
 /// </summary>
-public class StageSelectScene : IScene
+public class StageSelectScene : IScene, IDisposable
 {
     /// <summary>
     /// Grid of stage thumbnails that scrolls with the mouse wheel. Clicking a cell sets
@@ -25,6 +25,8 @@ public class StageSelectScene : IScene
 
     // サムネイル（テクスチャキャッシュ）
     private readonly Texture2D[] _thumbs;
+
+    public void Dispose() { foreach (var thumb in _thumbs) thumb?.Dispose(); }
 
     // ── レイアウト定数 ─────────────────────────────────
     private const int VW = 1280;    // 仮想画面幅

@@ -12,13 +12,15 @@ namespace SlidePuzzle.Scenes;
 /// <summary>
 /// Title menu scene. It only sets NextScene or ExitRequested and never switches scenes itself.
 /// </summary>
-public class TitleScene : IScene
+public class TitleScene : IScene, IDisposable
 {
     private readonly GameContext _ctx;
     private SceneEnum? _nextScene;
     public SceneEnum? NextScene => _nextScene;
 
     private Texture2D? _bgTexture;
+
+    public void Dispose() => _bgTexture?.Dispose();
 
     private readonly Rectangle _startBtn;
     private readonly Rectangle _galleryBtn;
