@@ -388,8 +388,12 @@ function startStage(idx) {
     const area = $('puzzle-area');
     area.innerHTML = '<p style="padding:20px;color:#888">Loading...</p>';
 
+    // A picture that arrives after the player has left this stage is ignored.
+    const stage = cur;
+    const left = () => cur !== stage || $('game-wrapper').style.display === 'none';
     const img = new Image();
     img.onload = () => {
+        if (left()) return;
         const maxW = Math.min(window.innerWidth  - 40,  600);
         const maxH = Math.min(window.innerHeight - 180, 600);
         const ar = img.naturalWidth / img.naturalHeight;
@@ -403,6 +407,7 @@ function startStage(idx) {
         startTimer();
     };
     img.onerror = () => {
+        if (left()) return;
         area.innerHTML = '<p style="padding:20px;color:#e94560">Failed to load image</p>';
     };
     img.src = CONTENT + cur.PuzzleImagePath;
