@@ -25,9 +25,9 @@ public static class ImageEncryptor
         using var enc   = aes.CreateEncryptor();
         // Default CBC with PKCS7 padding pads to a 16-byte multiple, e.g. 100 bytes become 112.
         var cipher      = enc.TransformFinalBlock(plain, 0, plain.Length);
-        using var out_  = File.Create(destPath);
-        out_.Write(aes.IV,    0, aes.IV.Length);
-        out_.Write(cipher, 0, cipher.Length);
+        using var output = File.Create(destPath);
+        output.Write(aes.IV,    0, aes.IV.Length);
+        output.Write(cipher, 0, cipher.Length);
     }
 
     public static byte[] Decrypt(string datPath) =>

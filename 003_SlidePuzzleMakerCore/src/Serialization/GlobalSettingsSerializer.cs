@@ -1,6 +1,5 @@
 using System.Text.Json;
 using SlidePuzzleMaker.Core.Models;
-using SlidePuzzleMaker.Core.Serialization;
 namespace SlidePuzzleMaker.Core.Serialization;
 public static class GlobalSettingsSerializer
 {

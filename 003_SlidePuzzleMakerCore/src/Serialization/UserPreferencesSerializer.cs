@@ -1,7 +1,6 @@
 using System.Text.Json;
 using System.Threading.Tasks;
 using SlidePuzzleMaker.Core.Models;
-using SlidePuzzleMaker.Core.Serialization;
 namespace SlidePuzzleMaker.Core.Serialization;
 public static class UserPreferencesSerializer
 {
