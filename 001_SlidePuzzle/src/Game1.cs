@@ -63,7 +63,7 @@ public class Game1 : Game
         var settingsPath = Path.Combine(contentPath, "settings.json");
         if (File.Exists(settingsPath))
         {
-            var gs = SlidePuzzleMaker.Core.Serialization.GlobalSettingsSerializer.Deserialize(File.ReadAllText(settingsPath));
+            var gs = GlobalSettingsSerializer.Deserialize(File.ReadAllText(settingsPath));
             if (gs != null) _ctx.GlobalSettings = gs;
         }
 
@@ -107,7 +107,7 @@ public class Game1 : Game
         _currentScene = new TitleScene(_ctx, GraphicsDevice);
     }
 
-    private Microsoft.Xna.Framework.Input.MouseState TransformMouse(Microsoft.Xna.Framework.Input.MouseState mouse)
+    private MouseState TransformMouse(MouseState mouse)
     {
         float scaleX = (float)GraphicsDevice.Viewport.Width / VirtualWidth;
         float scaleY = (float)GraphicsDevice.Viewport.Height / VirtualHeight;
@@ -115,7 +115,7 @@ public class Game1 : Game
         // 640.
         int mx = scaleX > 0 ? (int)(mouse.X / scaleX) : mouse.X;
         int my = scaleY > 0 ? (int)(mouse.Y / scaleY) : mouse.Y;
-        return new Microsoft.Xna.Framework.Input.MouseState(
+        return new MouseState(
             mx, my, mouse.ScrollWheelValue,
             mouse.LeftButton, mouse.MiddleButton, mouse.RightButton,
             mouse.XButton1, mouse.XButton2);
@@ -124,17 +124,16 @@ public class Game1 : Game
     protected override void Update(GameTime gameTime)
     {
         var rawMouse = Mouse.GetState();
-        var mouse = rawMouse;
         var kb = Keyboard.GetState();
 
-        var virtMouse = TransformMouse(mouse);
+        var virtMouse = TransformMouse(rawMouse);
         // The previous state is transformed too so click edges compare positions in the same
         // space.
         var virtPrevMouse = TransformMouse(_prevMouse);
 
-        _ctx.VirtualMousePoint = new Microsoft.Xna.Framework.Point(virtMouse.X, virtMouse.Y);
+        _ctx.VirtualMousePoint = new Point(virtMouse.X, virtMouse.Y);
 
-        _currentScene!.Update(gameTime, virtMouse, virtPrevMouse, kb, _prevKb);
+        _currentScene.Update(gameTime, virtMouse, virtPrevMouse, kb, _prevKb);
 
         if (_ctx.ExitRequested)
         {
@@ -184,8 +183,8 @@ public class Game1 : Game
         GraphicsDevice.Clear(new Color(30, 30, 40));
         float scaleX = (float)GraphicsDevice.Viewport.Width / VirtualWidth;
         float scaleY = (float)GraphicsDevice.Viewport.Height / VirtualHeight;
-        _spriteBatch.Begin(transformMatrix: Microsoft.Xna.Framework.Matrix.CreateScale(scaleX, scaleY, 1f));
-        _currentScene!.Draw(_spriteBatch, GraphicsDevice);
+        _spriteBatch.Begin(transformMatrix: Matrix.CreateScale(scaleX, scaleY, 1f));
+        _currentScene.Draw(_spriteBatch, GraphicsDevice);
         _spriteBatch.End();
         base.Draw(gameTime);
     }

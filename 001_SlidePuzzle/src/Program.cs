@@ -15,8 +15,8 @@ internal class Program
         };
         try
         {
-            using var g = new Game1();
-            g.Run();
+            using var game = new Game1();
+            game.Run();
         }
         catch (Exception ex)
         {
