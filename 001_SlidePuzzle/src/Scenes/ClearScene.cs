@@ -35,10 +35,10 @@ public class ClearScene : IScene, IDisposable
         _isAllCleared = !_hasNext && _ctx.IsAllCleared();
         if (_hasNext)
         {
-            // The Y coordinate is CX (640), so the buttons sit at 640..686 in a 720-high view. Two
-            // 200-wide buttons with a 20 gap span 430..850, centred on 640.
-            _nextBtn   = new Rectangle(430, CX, 200, 46);
-            _selectBtn = new Rectangle(650, CX, 200, 46);
+            // The buttons sit at 640..686 in a 720-high view. Two 200-wide buttons with a 20 gap
+            // span 430..850, centred on 640.
+            _nextBtn   = new Rectangle(430, VH - 80, 200, 46);
+            _selectBtn = new Rectangle(650, VH - 80, 200, 46);
         }
         else
         {
@@ -46,7 +46,7 @@ public class ClearScene : IScene, IDisposable
             // _hasNext before using it.
             _nextBtn   = Rectangle.Empty; // next ボタン不要
             // A single button at 540 with width 200 is centred on 640.
-            _selectBtn = new Rectangle(540, CX, 200, 46);
+            _selectBtn = new Rectangle(540, VH - 80, 200, 46);
         }
         LoadRewardTexture();
     }
@@ -79,13 +79,13 @@ public class ClearScene : IScene, IDisposable
     /// </summary>
     private static Texture2D LoadTextureFit(GraphicsDevice gd, byte[] imgBytes, int maxW, int maxH)
     {
-        using var image = System.Drawing.Image.FromStream(new System.IO.MemoryStream(imgBytes));
+        using var image = System.Drawing.Image.FromStream(new MemoryStream(imgBytes));
         float fitScale = Math.Min((float)maxW / image.Width,
                                   (float)maxH / image.Height);
         // 拡大はしない
         fitScale = Math.Min(fitScale, 1.0f);
         // Returns the original bytes when no shrink is needed, which skips a PNG re-encode.
-        if (fitScale >= 1.0f) return Texture2D.FromStream(gd, new System.IO.MemoryStream(imgBytes));
+        if (fitScale >= 1.0f) return Texture2D.FromStream(gd, new MemoryStream(imgBytes));
         // Math.Max keeps very thin images from rounding to a zero-size bitmap.
         int dw = Math.Max(1, (int)(image.Width  * fitScale));
         int dh = Math.Max(1, (int)(image.Height * fitScale));
@@ -136,7 +136,7 @@ public class ClearScene : IScene, IDisposable
         {
             // The texture is already capped at 840x450, and this fit can also enlarge it. With
             // 1180 wide and 380 or 450 high, the height usually governs.
-            float fit  = Math.Min((float)1180 / _rewardTexture.Width,
+            float fit  = Math.Min(1180f / _rewardTexture.Width,
                                   (float)previewMaxH / _rewardTexture.Height);
             int dw = (int)(_rewardTexture.Width  * fit);
             int dh = (int)(_rewardTexture.Height * fit);

@@ -102,19 +102,19 @@ public class GalleryScene : IScene, IDisposable
     /// </summary>
     private static Texture2D LoadDetail(GraphicsDevice gd, byte[] imgBytes)
     {
-        using var image = System.Drawing.Image.FromStream(new System.IO.MemoryStream(imgBytes));
+        using var image = System.Drawing.Image.FromStream(new MemoryStream(imgBytes));
         float fitScale = Math.Min((float)VW / image.Width, (float)VH / image.Height);
         // 拡大はしない（元サイズが小さい場合はそのまま表示）
         fitScale = Math.Min(fitScale, 1.0f);
         // Images that already fit 1280x720 are uploaded from the original bytes without
         // re-encoding.
-        if (fitScale >= 1.0f) return Texture2D.FromStream(gd, new System.IO.MemoryStream(imgBytes));
+        if (fitScale >= 1.0f) return Texture2D.FromStream(gd, new MemoryStream(imgBytes));
         // Math.Max keeps a thin image from rounding to zero pixels.
         int dw = Math.Max(1, (int)(image.Width  * fitScale));
         int dh = Math.Max(1, (int)(image.Height * fitScale));
         using var resized = new System.Drawing.Bitmap(image, dw, dh);
-        using var ms = new System.IO.MemoryStream();
-        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
+        using var ms = new MemoryStream();
+        resized.Save(ms, ImageFormat.Png);
         ms.Position = 0;
         return Texture2D.FromStream(gd, ms);
     }
@@ -124,14 +124,14 @@ public class GalleryScene : IScene, IDisposable
     /// </summary>
     private static Texture2D LoadThumb(GraphicsDevice gd, byte[] imgBytes, int maxW, int maxH)
     {
-        using var image = System.Drawing.Image.FromStream(new System.IO.MemoryStream(imgBytes));
+        using var image = System.Drawing.Image.FromStream(new MemoryStream(imgBytes));
         // Aspect is kept; for example 1280x720 gives min(0.1156, 0.1528) and becomes 147x83.
         float scale = Math.Min((float)maxW / image.Width, (float)maxH / image.Height);
         int dw = Math.Max(1, (int)(image.Width  * scale));
         int dh = Math.Max(1, (int)(image.Height * scale));
         using var resized = new System.Drawing.Bitmap(image, dw, dh);
-        using var ms = new System.IO.MemoryStream();
-        resized.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
+        using var ms = new MemoryStream();
+        resized.Save(ms, ImageFormat.Png);
         ms.Position = 0;
         return Texture2D.FromStream(gd, ms);
     }
@@ -317,7 +317,7 @@ public class GalleryScene : IScene, IDisposable
             // The area is 1080 wide and 720-60-80 = 580 high, between the title at top and the
             // page number and Back button below. This can enlarge small images.
             float fit = Math.Min(
-                (float)1080 / _detailTexture.Width,
+                1080f / _detailTexture.Width,
                 (float)(VH - 60 - 80) / _detailTexture.Height);
             int dw = (int)(_detailTexture.Width  * fit);
             int dh = (int)(_detailTexture.Height * fit);
@@ -331,7 +331,7 @@ public class GalleryScene : IScene, IDisposable
             var stage = _entries[_currentIndex];
             var name = $"{Localizer.T("Stage")} {stage.Level:D2}";
             var sz = _ctx.MeasureString(name);
-            _ctx.DrawString(sb, name, new Vector2(640 - sz.X / 2, 16), Color.White);
+            _ctx.DrawString(sb, name, new Vector2(VW / 2 - sz.X / 2, 16), Color.White);
         }
 
         // ページ番号
@@ -339,7 +339,7 @@ public class GalleryScene : IScene, IDisposable
             // The page number is 1-based for display.
             string page = $"{_currentIndex + 1} / {_entries.Count}";
             var pSz = _ctx.MeasureString(page);
-            _ctx.DrawString(sb, page, new Vector2(640 - pSz.X / 2, VH - 110), Color.LightGray);
+            _ctx.DrawString(sb, page, new Vector2(VW / 2 - pSz.X / 2, VH - 110), Color.LightGray);
         }
 
         if (_currentIndex > 0)

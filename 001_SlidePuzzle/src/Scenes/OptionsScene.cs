@@ -415,17 +415,17 @@ public class OptionsScene : IScene
         Vector2 pos      = new Vector2(
             rect.X + (rect.Width  - sz.X) / 2f,
             rect.Y + (rect.Height - sz.Y) / 2f);
-        // The extra 0.5 factor is applied at draw time only, so the measured size used for
-        // centring is twice the drawn size; DrawCenteredText does the same.
-        sb.DrawString(_ctx.Font, text, pos, Color.White, 0f, Vector2.Zero, scale * 0.5f, SpriteEffects.None, 0f);
+        // MeasureString already applied FontScale, so drawing at scale times FontScale gives the
+        // measured size and the text is centred; DrawCenteredText does the same.
+        sb.DrawString(_ctx.Font, text, pos, Color.White, 0f, Vector2.Zero, scale * GameContext.FontScale, SpriteEffects.None, 0f);
     }
 
     private void DrawCenteredText(SpriteBatch sb, string text, float y, Color color, float scale = 1f)
     {
-        // The size is scaled by the caller's factor, but drawing halves it again, so centring uses
-        // a width larger than what appears.
+        // The measured size and the drawing both take the caller's factor on top of FontScale, so
+        // the text is centred at any scale.
         Vector2 sz  = _ctx.MeasureString(text) * scale;
         Vector2 pos = new Vector2(_cx - sz.X / 2f, y);
-        sb.DrawString(_ctx.Font, text, pos, color, 0f, Vector2.Zero, scale * 0.5f, SpriteEffects.None, 0f);
+        sb.DrawString(_ctx.Font, text, pos, color, 0f, Vector2.Zero, scale * GameContext.FontScale, SpriteEffects.None, 0f);
     }
 }

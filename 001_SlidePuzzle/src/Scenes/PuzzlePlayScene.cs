@@ -118,13 +118,13 @@ public class PuzzlePlayScene : IScene, IDisposable
             // Files ending in ".dat" are decrypted in memory, and any other file is read as plain
             // image bytes. Any failure here or below is caught and leaves the texture null, so
             // tiles are drawn as numbered colour blocks instead.
-            byte[] imgBytes = System.IO.Path.GetExtension(fullPath).Equals(".dat",
+            byte[] imgBytes = Path.GetExtension(fullPath).Equals(".dat",
                 StringComparison.OrdinalIgnoreCase)
                 ? ImageEncryptor.Decrypt(fullPath)
-                : System.IO.File.ReadAllBytes(fullPath);
+                : File.ReadAllBytes(fullPath);
 
             // 実際の画像サイズを取得してからレイアウト計算する
-            using (var imgCheck = System.Drawing.Image.FromStream(new System.IO.MemoryStream(imgBytes)))
+            using (var imgCheck = System.Drawing.Image.FromStream(new MemoryStream(imgBytes)))
             {
                 // The layout has to be computed before the texture is created, because the texture
                 // is scaled to fit _drawBoardW x _drawBoardH.
@@ -176,19 +176,19 @@ public class PuzzlePlayScene : IScene, IDisposable
     /// </summary>
     private static Texture2D LoadTextureFit(GraphicsDevice gd, byte[] imgBytes, int maxW, int maxH)
     {
-        using var src = System.Drawing.Image.FromStream(new System.IO.MemoryStream(imgBytes));
+        using var src = System.Drawing.Image.FromStream(new MemoryStream(imgBytes));
         // The image is only ever scaled down, never up. If it already fits, the original bytes are
         // used without re-encoding.
         float scale = Math.Min(1f, Math.Min((float)maxW / src.Width, (float)maxH / src.Height));
         if (scale >= 1f)
-            return Texture2D.FromStream(gd, new System.IO.MemoryStream(imgBytes));
+            return Texture2D.FromStream(gd, new MemoryStream(imgBytes));
         int w = Math.Max(1, (int)(src.Width  * scale));
         int h = Math.Max(1, (int)(src.Height * scale));
         using var resized = new System.Drawing.Bitmap(src, w, h);
-        using var ms2 = new System.IO.MemoryStream();
-        resized.Save(ms2, System.Drawing.Imaging.ImageFormat.Png);
-        ms2.Position = 0;
-        return Texture2D.FromStream(gd, ms2);
+        using var stream = new MemoryStream();
+        resized.Save(stream, System.Drawing.Imaging.ImageFormat.Png);
+        stream.Position = 0;
+        return Texture2D.FromStream(gd, stream);
     }
 
     /// <summary>
@@ -337,7 +337,7 @@ public class PuzzlePlayScene : IScene, IDisposable
         }
 
         // 右パネル: 境界線 + ステージ情報
-        sb.Draw(_ctx.Pixel, new Rectangle(978, 0, 2, 720), new Color(60, 60, 80));
+        sb.Draw(_ctx.Pixel, new Rectangle(978, 0, 2, GameConstants.VirtualHeight), new Color(60, 60, 80));
 
         var stage = _ctx.Stages[_ctx.CurrentStageIndex];
         _ctx.DrawString(sb, $"{Localizer.T("Stage")} {stage.Level}", new Vector2(InfoX, 60), Color.White);
@@ -360,9 +360,9 @@ public class PuzzlePlayScene : IScene, IDisposable
         // ポーズオーバーレイ
         if (_paused)
         {
-            sb.Draw(_ctx.Pixel, new Rectangle(0, 0, 1280, 720), new Color(0, 0, 0, 160));
+            sb.Draw(_ctx.Pixel, new Rectangle(0, 0, GameConstants.VirtualWidth, GameConstants.VirtualHeight), new Color(0, 0, 0, 160));
             var sz = _ctx.MeasureString(Localizer.T("PAUSED"));
-            _ctx.DrawString(sb, Localizer.T("PAUSED"), new Vector2(640 - sz.X / 2, 280), Color.White);
+            _ctx.DrawString(sb, Localizer.T("PAUSED"), new Vector2(GameConstants.VirtualWidth / 2 - sz.X / 2, 280), Color.White);
             UiHelper.DrawButton(sb, _ctx, _pauseOptionsBtn, Localizer.T("Options"), _pauseOptionsBtn.Contains(mp));
         }
     }

@@ -90,10 +90,10 @@ public class StageSelectScene : IScene, IDisposable
 
         using var resized = new System.Drawing.Bitmap(src, w, h);
 
-        using var ms2 = new MemoryStream();
-        resized.Save(ms2, System.Drawing.Imaging.ImageFormat.Png);
-        ms2.Position = 0;
-        return Texture2D.FromStream(gd, ms2);
+        using var stream = new MemoryStream();
+        resized.Save(stream, System.Drawing.Imaging.ImageFormat.Png);
+        stream.Position = 0;
+        return Texture2D.FromStream(gd, stream);
     }
 
     // セルの矩形（スクロール考慮）

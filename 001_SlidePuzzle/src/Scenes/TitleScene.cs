@@ -2,6 +2,7 @@ using Microsoft.Xna.Framework;
 using Microsoft.Xna.Framework.Audio;
 using Microsoft.Xna.Framework.Graphics;
 using Microsoft.Xna.Framework.Input;
+using SlidePuzzleMaker.Core.Encryption;
 using System.Drawing;
 using Color = Microsoft.Xna.Framework.Color;
 using Point = Microsoft.Xna.Framework.Point;
@@ -72,10 +73,10 @@ public class TitleScene : IScene, IDisposable
             // Only a ".dat" extension, matched case-insensitively, is decrypted. Any other file is
             // passed on as raw image bytes.
             byte[] rawBytes = Path.GetExtension(abs).Equals(".dat", StringComparison.OrdinalIgnoreCase)
-                ? SlidePuzzleMaker.Core.Encryption.ImageEncryptor.Decrypt(abs)
+                ? ImageEncryptor.Decrypt(abs)
                 : File.ReadAllBytes(abs);
 
-            _bgTexture = LoadTextureFit(gd, rawBytes, 1280, 720);
+            _bgTexture = LoadTextureFit(gd, rawBytes, GameConstants.VirtualWidth, GameConstants.VirtualHeight);
         }
         catch { }
     }
@@ -139,7 +140,7 @@ public class TitleScene : IScene, IDisposable
         string gameTitle = string.IsNullOrWhiteSpace(_ctx.GlobalSettings.Title) ? "SLIDE PUZZLE" : _ctx.GlobalSettings.Title;
         Vector2 ts = _ctx.MeasureString(gameTitle);
         // The title is centred horizontally and placed at 22% of the 720 height, which is y 158.4.
-        var titlePos = new Vector2(640 - ts.X / 2, 720 * 0.22f);
+        var titlePos = new Vector2(GameConstants.VirtualWidth / 2 - ts.X / 2, GameConstants.VirtualHeight * 0.22f);
         var titleBg = new Rectangle((int)(titlePos.X - 16), (int)(titlePos.Y - 10), (int)(ts.X + 32), (int)(ts.Y + 20));
         UiHelper.DrawHudPanel(sb, _ctx.Pixel, titleBg, new Color(0, 0, 0, 160));
         _ctx.DrawString(sb, gameTitle, titlePos, Color.White);
@@ -148,11 +149,11 @@ public class TitleScene : IScene, IDisposable
         if (!string.IsNullOrWhiteSpace(_ctx.GlobalSettings.Author))
         {
             string authorText = "by " + _ctx.GlobalSettings.Author;
-            Vector2 as_ = _ctx.MeasureString(authorText);
+            Vector2 authorSize = _ctx.MeasureString(authorText);
             // The extra 14 lifts the author panel above the "Trial Version" text, which shares the
             // same 12/8 corner margins.
-            var authorPos = new Vector2(GameConstants.VirtualWidth - as_.X - 12 - 14, GameConstants.VirtualHeight - as_.Y - 8 - 14);
-            var authorBg = new Rectangle((int)(authorPos.X - 12), (int)(authorPos.Y - 8), (int)(as_.X + 24), (int)(as_.Y + 16));
+            var authorPos = new Vector2(GameConstants.VirtualWidth - authorSize.X - 12 - 14, GameConstants.VirtualHeight - authorSize.Y - 8 - 14);
+            var authorBg = new Rectangle((int)(authorPos.X - 12), (int)(authorPos.Y - 8), (int)(authorSize.X + 24), (int)(authorSize.Y + 16));
             UiHelper.DrawHudPanel(sb, _ctx.Pixel, authorBg, new Color(0, 0, 0, 160));
             _ctx.DrawString(sb, authorText, authorPos, Color.LightGray);
         }
@@ -172,7 +173,7 @@ public class TitleScene : IScene, IDisposable
             sb.Draw(_ctx.Pixel, new Rectangle(0, 0, GameConstants.VirtualWidth, GameConstants.VirtualHeight), new Color(0, 0, 0, 180));
             string q = Localizer.T("Quit?");
             Vector2 qs = _ctx.MeasureString(q);
-            _ctx.DrawString(sb, q, new Vector2(640 - qs.X / 2, 280), Color.White);
+            _ctx.DrawString(sb, q, new Vector2(GameConstants.VirtualWidth / 2 - qs.X / 2, 280), Color.White);
             UiHelper.DrawButton(sb, _ctx, _confirmYesBtn, Localizer.T("Yes"), _confirmYesBtn.Contains(mouse));
             UiHelper.DrawButton(sb, _ctx, _confirmNoBtn,  Localizer.T("No"),  _confirmNoBtn.Contains(mouse));
         }
