@@ -1,6 +1,7 @@
 using System.IO;
 using SlidePuzzleMaker.Core.Encryption;
 using SlidePuzzleMaker.Core.Models;
+using SlidePuzzleMaker.Core.Serialization;
 
 namespace PuzzleEditor.Services;
 
@@ -29,12 +30,12 @@ public static class GameBuildService
         // ---- stages.json / settings.json 読み込み ----
         string stagesPath = Path.Combine(projectFolder, "stages.json");
         StagesFile stages = File.Exists(stagesPath)
-            ? SlidePuzzleMaker.Core.Serialization.StagesSerializer.Deserialize(File.ReadAllText(stagesPath)) ?? new StagesFile()
+            ? StagesSerializer.Deserialize(File.ReadAllText(stagesPath)) ?? new StagesFile()
             : new StagesFile();
 
         string settingsPath = Path.Combine(projectFolder, "settings.json");
         GlobalSettings globalSettings = File.Exists(settingsPath)
-            ? SlidePuzzleMaker.Core.Serialization.GlobalSettingsSerializer.Deserialize(File.ReadAllText(settingsPath)) ?? new GlobalSettings()
+            ? GlobalSettingsSerializer.Deserialize(File.ReadAllText(settingsPath)) ?? new GlobalSettings()
             : new GlobalSettings();
 
         // ---- 画像・音声を Web/Content/ にコピー ----
@@ -53,15 +54,15 @@ public static class GameBuildService
         globalSettings.ClearSePath = CopyAssetWeb(globalSettings.ClearSePath, projectFolder, contentFolder, "audio", null);
 
         // ---- stages.json / settings.json を Content/ に書き出し ----
-        string stagesJsonPath = SlidePuzzleMaker.Core.Serialization.StagesSerializer.Serialize(stages);
-        string settingsJsonPath = SlidePuzzleMaker.Core.Serialization.GlobalSettingsSerializer.Serialize(globalSettings);
+        string stagesJson = StagesSerializer.Serialize(stages);
+        string settingsJson = GlobalSettingsSerializer.Serialize(globalSettings);
 
-        File.WriteAllText(Path.Combine(contentFolder, "stages.json"), stagesJsonPath);
-        File.WriteAllText(Path.Combine(contentFolder, "settings.json"), settingsJsonPath);
+        File.WriteAllText(Path.Combine(contentFolder, "stages.json"), stagesJson);
+        File.WriteAllText(Path.Combine(contentFolder, "settings.json"), settingsJson);
 
         // ---- index.html / game.js を生成 ----
         File.WriteAllText(Path.Combine(webFolder, "index.html"), WebGameTemplate.GenerateHtml());
-        File.WriteAllText(Path.Combine(webFolder, "game.js"), WebGameTemplate.GenerateJs(settingsJsonPath, stagesJsonPath));
+        File.WriteAllText(Path.Combine(webFolder, "game.js"), WebGameTemplate.GenerateJs(settingsJson, stagesJson));
     }
 
     // --------------------------------------------------------
@@ -83,12 +84,12 @@ public static class GameBuildService
         // ---- stages.json / settings.json 読み込み ----
         string stagesPath = Path.Combine(projectFolder, "stages.json");
         StagesFile stages = File.Exists(stagesPath)
-            ? SlidePuzzleMaker.Core.Serialization.StagesSerializer.Deserialize(File.ReadAllText(stagesPath)) ?? new StagesFile()
+            ? StagesSerializer.Deserialize(File.ReadAllText(stagesPath)) ?? new StagesFile()
             : new StagesFile();
 
         string settingsPath = Path.Combine(projectFolder, "settings.json");
         GlobalSettings globalSettings = File.Exists(settingsPath)
-            ? SlidePuzzleMaker.Core.Serialization.GlobalSettingsSerializer.Deserialize(File.ReadAllText(settingsPath)) ?? new GlobalSettings()
+            ? GlobalSettingsSerializer.Deserialize(File.ReadAllText(settingsPath)) ?? new GlobalSettings()
             : new GlobalSettings();
 
         // ---- 画像（暗号化）・音声（平文）を Content/ にコピー ----
@@ -107,8 +108,8 @@ public static class GameBuildService
         globalSettings.ClearSePath = CopyAsset(globalSettings.ClearSePath, projectFolder, contentFolder, "audio", null, encryptRaw: false);
 
         // ---- パスを Content/ 相対に書き換えた stages.json / settings.json を出力 ----
-        string stagesJson = SlidePuzzleMaker.Core.Serialization.StagesSerializer.Serialize(stages);
-        string settingsJson = SlidePuzzleMaker.Core.Serialization.GlobalSettingsSerializer.Serialize(globalSettings);
+        string stagesJson = StagesSerializer.Serialize(stages);
+        string settingsJson = GlobalSettingsSerializer.Serialize(globalSettings);
 
         File.WriteAllText(Path.Combine(contentFolder, "stages.json"), stagesJson);
         File.WriteAllText(Path.Combine(contentFolder, "settings.json"), settingsJson);

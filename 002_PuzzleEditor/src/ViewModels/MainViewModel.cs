@@ -341,7 +341,7 @@ public class MainViewModel : ViewModelBase
 
         try
         {
-            Services.GameBuildService.BuildWeb(ProjectFolder);
+            GameBuildService.BuildWeb(ProjectFolder);
             var webOutputFolder = Path.Combine(ProjectFolder, "Web");
             MessageBox.Show($"Web版ビルドが完了しました。\n出力先: {webOutputFolder}",
                 "ビルド完了", MessageBoxButton.OK, MessageBoxImage.Information);
@@ -371,7 +371,7 @@ public class MainViewModel : ViewModelBase
 
         try
         {
-            Services.GameBuildService.Build(ProjectFolder, runtimeFolder);
+            GameBuildService.Build(ProjectFolder, runtimeFolder);
             var exePath = Path.Combine(ProjectFolder, "Windows", "SlidePuzzle.exe");
             System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo
             {
@@ -394,7 +394,7 @@ public class MainViewModel : ViewModelBase
 
         try
         {
-            Services.GameBuildService.BuildWeb(ProjectFolder);
+            GameBuildService.BuildWeb(ProjectFolder);
             var webIndex = Path.Combine(ProjectFolder, "Web", "index.html");
             System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo
             {
@@ -428,7 +428,7 @@ public class MainViewModel : ViewModelBase
 
         try
         {
-            Services.GameBuildService.Build(ProjectFolder, runtimeFolder);
+            GameBuildService.Build(ProjectFolder, runtimeFolder);
             var outputFolder = Path.Combine(ProjectFolder, "Windows");
             MessageBox.Show($"ゲームビルドが完了しました。\n出力先: {outputFolder}",
                 "ビルド完了", MessageBoxButton.OK, MessageBoxImage.Information);
