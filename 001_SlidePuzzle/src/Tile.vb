@@ -5,7 +5,7 @@ Imports System.Drawing.Point
 
 Namespace SlidePuzzle
 Public Class Tile
-    Private _Chords As Point
+    Private _Coords As Point
     Private _Image As Bitmap
     Private _Position As Integer = 0
     Private _X, _Y As Integer
@@ -60,7 +60,7 @@ Public Class Tile
         xpos = xpos * TileWidth
         ypos = ypos * TileHeight
 
-        _Chords = New Point(xpos, ypos)
+        _Coords = New Point(xpos, ypos)
         _Position = Loc
         ypos = CInt(Int(Loc / BoardDim))
         xpos = Loc - (ypos * BoardDim)
@@ -83,7 +83,7 @@ Public Class Tile
     Public Sub Draw(ByVal g As Graphics, ByVal BoardDim As Integer)
         ' The piece numbered BoardDim * BoardDim - 1 is the gap and is never drawn.
         If _Position <> ((BoardDim * BoardDim) - 1) Then
-            g.DrawImage(_Image, _Chords)
+            g.DrawImage(_Image, _Coords)
         End If
 
     End Sub
